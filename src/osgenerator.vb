@@ -121,9 +121,7 @@ Module osgenerator
         objFSO.CopyFile(ifile.PfadDatei, ifile.PfadDateiWork, True)
 
         'excel
-        Dim t As Type
-        t = Type.GetTypeFromCLSID(New Guid("00024500-0000-0000-C000-000000000046"))
-        objExcel = Activator.CreateInstance(t)
+        objExcel = CreateObject("Excel.Application")
         ' Only the copy is opened and written to. The input file stays unchanged.
         objWorkbook = objExcel.Workbooks.Open(Filename:=ifile.PfadDateiWork)
         Try
