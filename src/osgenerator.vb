@@ -235,9 +235,9 @@ Module osgenerator
     End Sub
 
     Function getAnzEle(ByVal wert As String, ByVal sep As String) As Integer
-        ' Counts the characters removed, which equals the number of separators only for a
-        ' one-character separator. For example, "1.2.3" with "." gives 5 - 3 = 2.
-        getAnzEle = Len(wert) - Len(Replace(wert, sep, ""))
+        ' Counts the characters removed, divided by the separator's length. For example, "1.2.3"
+        ' with "." gives 5 - 3 = 2, and "1--2" with "--" gives (4 - 2) / 2 = 1.
+        getAnzEle = (Len(wert) - Len(Replace(wert, sep, ""))) \ Len(sep)
     End Function
 
     Sub ersetzer()

@@ -98,4 +98,10 @@ Public Class OsGeneratorTests
         Assert.Contains("Error : 3 create folder", Run(dir, "j" & vbLf))
     End Sub
 
+    <Fact>
+    Public Sub SeparatorOfTwoCharacters()
+        Assert.Equal("1--2", osgenerator.getParent("1--2--3", "--"))
+        Assert.Equal("3", osgenerator.getLastEle("1--2--3", "--"))
+    End Sub
+
 End Class
