@@ -96,6 +96,7 @@ Public Class OsGeneratorTests
         dir = NewDir()
         MakeSheet(dir, "Nr", "1|D|A", "1|D|A")
         Assert.Contains("Error : 3 create folder", Run(dir, "j" & vbLf))
+        Assert.Equal({"1-D-A", Stamp & "_ostool.xlsx"}, Made(dir))
     End Sub
 
     <Fact>
