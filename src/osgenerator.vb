@@ -122,6 +122,8 @@ Module osgenerator
 
         'excel
         objExcel = CreateObject("Excel.Application")
+        ' An error that nothing catches still saves the copy and quits Excel.
+        AddHandler AppDomain.CurrentDomain.UnhandledException, Sub() closer()
         ' Only the copy is opened and written to. The input file stays unchanged.
         objWorkbook = objExcel.Workbooks.Open(Filename:=ifile.PfadDateiWork)
         Try
@@ -161,10 +163,10 @@ Module osgenerator
             Else
                 os.EleParent = getParent(os.wert, ifile.PosSep)
                 ' Searches upward from the current row first, then downward, and stops at the
-                ' first empty number cell in each direction. Returns 0 when the parent number is
-                ' not found.
+                ' first empty number cell in each direction, and upward at row 1. Returns 0 when the
+                ' parent number is not found. A parent below has no path yet and counts as not found.
                 os.PosParent = findPos(objSheet, ifile.PosNr, os.PosNow, os.EleParent)
-                If os.PosParent > 0 Then
+                If os.PosParent > 0 AndAlso Not IsNothing(objSheet.Cells(os.PosParent, ifile.FullPath).Value) Then
                     os.EleLst = getLastEle(os.wert, ifile.PosSep)
                     ' The parent's path comes from the FullPath column, which is filled only for
                     ' rows this loop has already processed.
@@ -293,6 +295,7 @@ Module osgenerator
                 Exit While
             End If
             rw = rw - 1
+            If rw < 1 Then Exit While
             val = objSheet.Cells(rw, col).Value
         End While
 

@@ -93,6 +93,12 @@ Public Class OsGeneratorTests
         Assert.Contains("Error : 3 parent not found", Run(dir, "j" & vbLf))
         Assert.Equal({"1-D-A", Stamp & "_ostool.xlsx"}, Made(dir))
 
+        ' Upward the search passes the header to row 1; downward it finds a parent with no path yet.
+        dir = NewDir()
+        MakeSheet(dir, "Nr", "2.1|D|B", "2|D|A")
+        Assert.Contains("Error : 2 parent not found", Run(dir, "j" & vbLf))
+        Assert.Equal({Stamp & "_ostool.xlsx"}, Made(dir))
+
         dir = NewDir()
         MakeSheet(dir, "Nr", "1|D|A", "1|D|A")
         Assert.Contains("Error : 3 create folder", Run(dir, "j" & vbLf))
