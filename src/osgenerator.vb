@@ -222,12 +222,12 @@ Module osgenerator
 
     Sub erstellFile(ByVal dateiname As String)
         Dim fs As System.IO.FileStream
-        Dim m_data As Byte()
-        Dim result As New System.Text.UTF8Encoding(True)
+        Dim data As Byte()
+        Dim encoding As New System.Text.UTF8Encoding(True)
         Try
             fs = System.IO.File.Create(dateiname)
-            m_data = result.GetBytes("ostoolcm generated file")
-            fs.Write(m_data, 0, m_data.Length)
+            data = encoding.GetBytes("ostoolcm generated file")
+            fs.Write(data, 0, data.Length)
             fs.Close()
         Catch ex As Exception
             Console.WriteLine("Error : " & os.PosNow & " create file")
