@@ -56,7 +56,7 @@ Module osgenerator
         'Scripting namespace - objFSO variable
         env.Konsole = True
 
-        Dim objFSO = CreateObject("Scripting.FileSystemObject", "")
+        Dim objFSO = CreateObject("Scripting.FileSystemObject")
         Console.WriteLine("************************************************")
         Console.WriteLine("ostoolcm: generates filestructure from excel")
         Console.WriteLine("************************************************")
